@@ -546,7 +546,7 @@ Public Class DropboxBackupAppFileSystem
                     Dim r As Files.ListFolderResult = Nothing
                     Dim HasFilterCallback As Boolean = FilterItemMethod IsNot Nothing
 
-                    Dim HasCountLimit As Boolean = operation.MaxListResults
+                    Dim HasCountLimit As Integer = operation.MaxListResults
                     Dim countLimitReached As Boolean
 
 

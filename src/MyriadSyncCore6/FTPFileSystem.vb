@@ -8,7 +8,6 @@ Imports GaldeLio.Common6
 Imports GaldeLio.MyriadDatabaseCore6
 Imports GaldeLio.My.Resources
 Imports GaldeLio.Localisation
-Imports GaldeLio.My.Resources
 
 Namespace MyriadSyncCore6
 ''' <summary>

@@ -212,7 +212,7 @@ Namespace MyriadSyncCore6
 
                 'we want the first of each exception that has been stopped
                 Dim allUniqueStoppedFileSystemErrors As New Dictionary(Of String, ErrorInfo)
-                For Each err In stoppedFileSystemErrors
+                For Each err As ErrorInfo In stoppedFileSystemErrors
                     If Not allUniqueStoppedFileSystemErrors.ContainsKey(err.Exception.Message) Then
                         allUniqueStoppedFileSystemErrors.Add(err.Exception.Message, err)
                     End If
@@ -244,7 +244,7 @@ Namespace MyriadSyncCore6
             End If
 
             Dim errConcat As New Dictionary(Of FileSystem, List(Of ErrorInfo))
-            For Each err In groupedErrs
+            For Each err As ErrorInfo In groupedErrs
                 If Not errConcat.ContainsKey(err.FileSystem) Then
                     errConcat.Add(err.FileSystem, New List(Of ErrorInfo))
                 End If
@@ -297,7 +297,7 @@ Namespace MyriadSyncCore6
             Dim groupedErrs = _Errors.Where(Function(e) e.FileSystem IsNot Nothing).ToList
 
             Dim errConcat As New Dictionary(Of FileSystem, List(Of ErrorInfo))
-            For Each err In groupedErrs
+            For Each err As ErrorInfo In groupedErrs
                 If Not errConcat.ContainsKey(err.FileSystem) Then
                     errConcat.Add(err.FileSystem, New List(Of ErrorInfo))
                 End If

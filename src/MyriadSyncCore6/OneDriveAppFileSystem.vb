@@ -712,7 +712,7 @@ Public Class OneDriveAppFileSystem
             ' SelectAccount lets the user pick a different account.
             result = Await _publicApp.AcquireTokenInteractive(_scopes).
                 WithUseEmbeddedWebView(False).
-                WithPrompt(Prompt.SelectAccount).
+                WithPrompt(Microsoft.Identity.Client.Prompt.SelectAccount).
                 ExecuteAsync()
 
             Await OnAuthenticationResultAsync(result, False)
@@ -829,7 +829,7 @@ Public Class OneDriveAppFileSystem
 
                 ' Each slice is retried up to 3 times. Without a cancel token source the upload
                 ' cannot be cancelled.
-                Dim uploadResult = Await uploader.UploadAsync(maxSliceRetries:=3, cancellationToken:=If(operation.CancelTokenSource?.Token, Threading.CancellationToken.None))
+                Dim uploadResult = Await uploader.UploadAsync(maxTries:=3, cancellationToken:=If(operation.CancelTokenSource?.Token, Threading.CancellationToken.None))
 
                 Dim fsi As New FileSystemItem(uploadResult.ItemResponse.Name)
                 fsi.Path = destPath

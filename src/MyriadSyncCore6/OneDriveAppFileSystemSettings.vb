@@ -20,7 +20,7 @@ Public Class OneDriveAppFileSystemSettings
             If _Authentication Is Nothing OrElse Not _Authentication.Equals(value) Then
                 _Authentication = value
                 Me.IsAuthenticated = (_Authentication IsNot Nothing AndAlso _Authentication.ExpiresOn.ToUniversalTime > DateAndTime.Now.ToUniversalTime)
-                NotifyPropertyChanged()
+                NotifyPropertyChanged(NameOf(Authentication))
             End If
         End Set
     End Property
@@ -33,7 +33,7 @@ Public Class OneDriveAppFileSystemSettings
         Set(value As String)
             If _AppID Is Nothing OrElse Not _AppID.Equals(value) Then
                 _AppID = value
-                NotifyPropertyChanged()
+                NotifyPropertyChanged(NameOf(AppID))
             End If
         End Set
     End Property
@@ -46,7 +46,7 @@ Public Class OneDriveAppFileSystemSettings
         Set(value As String)
             If _AuthPayload Is Nothing OrElse Not _AuthPayload.Equals(value) Then
                 _AuthPayload = value
-                NotifyPropertyChanged()
+                NotifyPropertyChanged(NameOf(AuthPayload))
             End If
         End Set
     End Property
@@ -60,7 +60,7 @@ Public Class OneDriveAppFileSystemSettings
             If _AccountName Is Nothing OrElse Not _AccountName.Equals(value) Then
                 _AccountName = value
                 Me.InfoText = _AccountName
-                NotifyPropertyChanged()
+                NotifyPropertyChanged(NameOf(AccountName))
             End If
         End Set
     End Property
@@ -73,7 +73,7 @@ Public Class OneDriveAppFileSystemSettings
         Set(value As String)
             If _AccountIdentifier Is Nothing OrElse Not _AccountIdentifier.Equals(value) Then
                 _AccountIdentifier = value
-                NotifyPropertyChanged()
+                NotifyPropertyChanged(NameOf(AccountIdentifier))
             End If
         End Set
     End Property
