@@ -250,7 +250,7 @@ Namespace MyriadSyncCore6
 				Try
 					' A cancelled token makes Task.Delay throw. Catching it here ends the
 					' countdown early instead of failing the retry.
-					Await Task.Delay(1000, operation.CancelTokenSource.Token)
+					Await Task.Delay(1000, If(operation.CancelTokenSource?.Token, Threading.CancellationToken.None))
 				Catch ex As Exception
 					Cancel = True
 				End Try
