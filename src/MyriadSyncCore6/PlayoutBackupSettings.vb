@@ -457,11 +457,10 @@ Public Class PlayoutBackupSettings
 
                 If fs IsNot Nothing Then
                     Dim addIt = True
-                    ' A Dropbox or OneDrive destination is skipped when Me.FileSystems already
-                    ' holds one of that type. Disk and FTP destinations are never skipped by this
-                    ' check. The lookup is against Me.FileSystems, not against the entries
-                    ' collected in src during this read.
-                    Dim existingBackup = (From f In Me.FileSystems Where f.FileSystemType = fs.FileSystemType).FirstOrDefault
+                    ' A Dropbox or OneDrive destination is skipped when an earlier destination of
+                    ' this read (collected in src) is of that type, so only the first of each is
+                    ' kept. Disk and FTP destinations are never skipped by this check.
+                    Dim existingBackup = (From f In src Where f.FileSystemType = fs.FileSystemType).FirstOrDefault
 
                     If existingBackup IsNot Nothing Then
                         Select Case existingBackup.FileSystemType
