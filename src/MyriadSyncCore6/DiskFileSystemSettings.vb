@@ -13,6 +13,7 @@ Namespace MyriadSyncCore6
             Set(ByVal value As String)
                 If _Path Is Nothing OrElse Not _Path.Equals(value) Then
                     _Path = value
+                    InfoText = _Path
                     NotifyPropertyChanged(NameOf(Path))
                 End If
             End Set
