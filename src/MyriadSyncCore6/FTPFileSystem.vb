@@ -144,7 +144,7 @@ Public Class FTPFileSystem
         ' The path part ("/backups") becomes the base folder that RunOperationAsync puts in front
         ' of every operation path.
         Me._ftpServerRootPath = serverUri.Authority
-        Me._ftpServerFolderPath = serverUri.PathAndQuery
+        Me._ftpServerFolderPath = Uri.UnescapeDataString(serverUri.PathAndQuery)
 
         If ftpSettings.RequireCredentials Then
             Me._ftpClient = New AsyncFtpClient(Me._ftpServerRootPath, New NetworkCredential(ftpSettings.Username, ftpSettings.Password), ftpSettings.Port, Nothing, Nothing) With {.Logger = Me}
@@ -388,7 +388,7 @@ Public Class FTPFileSystem
 
                         Catch ex As Exception
                             operationReference.ErrorInfo.Exception = ex
-                            operationReference.InformationText = String.Format(GeneralResources.FailedCodeMessageText, Me._ftpClient.LastReply.Code, Me._ftpClient.LastReply.ErrorMessage)
+                            operationReference.InformationText = String.Format(GeneralResources.FailedCodeMessageText, Me._ftpClient?.LastReply.Code, Me._ftpClient?.LastReply.ErrorMessage)
 
                         End Try
 
