@@ -389,6 +389,7 @@ Public Class FTPFileSystem
                         Catch ex As Exception
                             operationReference.ErrorInfo.Exception = ex
                             operationReference.InformationText = String.Format(GeneralResources.FailedCodeMessageText, Me._ftpClient?.LastReply.Code, Me._ftpClient?.LastReply.ErrorMessage)
+                            operationReference.Result = FileSystemOperation.ResultEnum.Errored
 
                         End Try
 

@@ -145,6 +145,7 @@ Public Class FTPFileSystemTests
         Assert.False(Directory.Exists(Path.Combine(_server.Root, "closed")))
         Assert.Equal(ResultEnum.Errored, (Await Run(fs, OperationTypeEnum.ListFolder, New FileSystemItem(""))).Result)
         Dim delete = Await Run(fs, OperationTypeEnum.DeleteFile, New FileSystemItem("b.zip"))
+        Assert.Equal(ResultEnum.Errored, delete.Result)
         Assert.NotNull(delete.ErrorInfo.Exception)
         Assert.False(delete.DidSomething)
 
