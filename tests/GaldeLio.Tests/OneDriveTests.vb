@@ -8,7 +8,9 @@ Imports Xunit
 ''' The OneDrive destination's paths that need no Microsoft service: a never signed-in open, an
 ''' operation before sign-in, sign-out, and the calls that need an open destination. Nothing here
 ''' reaches sign-in or Graph: the silent sign-in has no account and fails before any request.
+''' It shares the collection of the other tests that set MediaEngCoreShared.DataDirectory.
 ''' </summary>
+<Collection("MediaEngCoreShared.DataDirectory")>
 Public Class OneDriveTests
 
     <Fact(Timeout:=60000)>
