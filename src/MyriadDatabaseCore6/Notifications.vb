@@ -36,7 +36,7 @@ Namespace MyriadDatabaseCore6.Notifications
         End Property
 
         Public Shared Function GetNotificationClassForType(type As NotificationTypeEnum) As NotificationClassEnum
-            Return CType(CInt(type) \ 1000 * 1000, NotificationClassEnum)
+            Return CType((CInt(type) \ 1000) * 1000, NotificationClassEnum)
         End Function
     End Class
 

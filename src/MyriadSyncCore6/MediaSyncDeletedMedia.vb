@@ -38,7 +38,7 @@ Public Class MediaSyncDeletedMedia
                     Using rdr = Await Common6.DatabaseMethods.ExecuteReaderRetryAsync(cmd, 5, 250)
                         While Await rdr.ReadAsync()
                             Dim dt As Date = Convert.ToDateTime(rdr("DeleteDateUtc"))
-                            If dt > LastReadDateUtc Then
+                            If LastReadDateUtc.IsNull OrElse dt > LastReadDateUtc Then
                                 LastReadDateUtc = dt
                             End If
                             deletedItems.Add(New MediaItemDeletedInfo(CInt(Val(rdr("MediaId"))), dt))
