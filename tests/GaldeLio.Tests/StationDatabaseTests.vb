@@ -70,8 +70,10 @@ End Class
 ''' <summary>
 ''' The jobs that read the station database, run against the SQL Server stand-in: the media sync
 ''' groups' items, ids and membership, deleted media, the profile's notification subscriptions,
-''' and the query-notification watch, which needs a Service Broker the stand-in lacks.
+''' and the query-notification watch, which needs a Service Broker the stand-in lacks. The profile
+''' test sets MediaEngCoreShared.DataDirectory, so the class shares that setting's collection.
 ''' </summary>
+<Collection("MediaEngCoreShared.DataDirectory")>
 Public Class StationDatabaseTests
     Implements IClassFixture(Of SqlServerStandIn)
 
