@@ -1,6 +1,4 @@
 Imports System.IO
-Imports System.Net
-Imports System.Net.Sockets
 Imports FluentFTP
 Imports FluentFTP.Exceptions
 Imports GaldeLio.MyriadSyncCore6
@@ -20,23 +18,14 @@ Public Class FtpServerFixture
 
     Public Sub New()
         Directory.CreateDirectory(Root)
-        Dim listener As New TcpListener(IPAddress.Loopback, 0)
-        listener.Start()
-        Port = CType(listener.LocalEndpoint, IPEndPoint).Port
-        listener.Stop()
-        _server = Process.Start(New ProcessStartInfo("/usr/bin/python3", $"-m pyftpdlib -i 127.0.0.1 -p {Port} -w -d ""{Root}"" -u backup -P secret") With {.UseShellExecute = False, .RedirectStandardError = True})
-        _server.BeginErrorReadLine()
-        For i = 1 To 100
-            Try
-                Using client As New TcpClient("127.0.0.1", Port)
-                    Return
-                End Using
-            Catch ex As SocketException
-                Threading.Thread.Sleep(100)
-            End Try
-        Next
-        Dispose()
-        Throw New TimeoutException("The FTP server did not start.")
+        Try
+            Dim started = LocalServer.Start("/usr/bin/python3", Function(p) $"-m pyftpdlib -i 127.0.0.1 -p {p} -w -d ""{Root}"" -u backup -P secret", TimeSpan.FromSeconds(10))
+            _server = started.Server
+            Port = started.Port
+        Catch
+            Directory.Delete(Root, True)
+            Throw
+        End Try
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose

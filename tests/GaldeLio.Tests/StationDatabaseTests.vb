@@ -1,7 +1,5 @@
 Imports System.Data.SqlClient
 Imports System.IO
-Imports System.Net
-Imports System.Net.Sockets
 Imports GaldeLio.MyriadCore6
 Imports GaldeLio.MyriadDatabaseCore6
 Imports GaldeLio.MyriadDatabaseCore6.Notifications
@@ -22,23 +20,9 @@ Public Class SqlServerStandIn
     Public Sub New()
         Dim bin = New DirectoryInfo(AppContext.BaseDirectory.TrimEnd(Path.DirectorySeparatorChar))  ' tests/GaldeLio.Tests/bin/<Configuration>/net48
         Dim root = bin.Parent.Parent.Parent.Parent.Parent.FullName
-        Dim listener As New TcpListener(IPAddress.Loopback, 0)
-        listener.Start()
-        Dim port = CType(listener.LocalEndpoint, IPEndPoint).Port
-        listener.Stop()
-        _server = Process.Start(New ProcessStartInfo("dotnet", $"""{Path.Combine(root, "stubs", "SqlServer", "bin", bin.Parent.Name, "net10.0", "SqlServer.dll")}"" {port} ""{Path.Combine(root, "src", "MyriadDatabaseCore6", "MyriadDatabaseSchema.sql")}""") With {.UseShellExecute = False})
-        Dim sw = Stopwatch.StartNew
-        Do
-            Try
-                Using client As New TcpClient
-                    client.Connect(IPAddress.Loopback, port)
-                End Using
-                Exit Do
-            Catch ex As SocketException When sw.Elapsed.TotalSeconds < 30 AndAlso Not _server.HasExited
-                Threading.Thread.Sleep(100)
-            End Try
-        Loop
-        ConnectionString = $"Data Source=127.0.0.1,{port};User ID=sa;Password=x"
+        Dim started = LocalServer.Start("dotnet", Function(p) $"""{Path.Combine(root, "stubs", "SqlServer", "bin", bin.Parent.Name, "net10.0", "SqlServer.dll")}"" {p} ""{Path.Combine(root, "src", "MyriadDatabaseCore6", "MyriadDatabaseSchema.sql")}""", TimeSpan.FromSeconds(30))
+        _server = started.Server
+        ConnectionString = $"Data Source=127.0.0.1,{started.Port};User ID=sa;Password=x"
     End Sub
 
     ''' <summary>A station database whose connection-string setting points at the stand-in.</summary>
