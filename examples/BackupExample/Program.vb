@@ -32,6 +32,7 @@ Module Program
         For Each fileSystem In settings.EnabledFileSystems
             Console.WriteLine($"{fileSystem.Name} ({fileSystem.Settings.InfoText})")
             Await fileSystem.OpenAsync(fileSystem.Settings, settings)
+            Await fileSystem.ConnectAsync()
 
             Using stream = source.OpenRead()
                 Dim write = Await fileSystem.RunOperationAsync(New FileSystemOperation With {

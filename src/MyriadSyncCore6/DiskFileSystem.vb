@@ -177,6 +177,7 @@ Public Class DiskFileSystem
                         ' CreateDirectory does nothing when the folder already exists and creates
                         ' any missing parent folders.
                         Directory.CreateDirectory(GetSettings().Path)
+                        _isOpen = True
                     Catch notimportant As Exception
                         Me.Settings.IsAuthenticated = False
                         ConnectedStatus = ConnectedStatusEnum.Disconnected

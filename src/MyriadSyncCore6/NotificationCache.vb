@@ -224,6 +224,8 @@ Namespace MyriadSyncCore6
                 np.LongText = np.SimpleText
 
                 notificationErrors.Params = np
+            Else
+                Return Nothing
             End If
 
             Return notificationErrors
@@ -239,7 +241,7 @@ Namespace MyriadSyncCore6
             'only show the first exception in the report
             Dim groupedErrs = _Errors.Where(Function(e) e.FileSystem IsNot Nothing).ToList
 
-            If groupedErrs Is Nothing Then
+            If Not HasItems(groupedErrs) Then
                 Return Nothing
             End If
 
@@ -294,7 +296,7 @@ Namespace MyriadSyncCore6
                 Return Nothing
             End If
 
-            Dim groupedErrs = _Errors.Where(Function(e) e.FileSystem IsNot Nothing).ToList
+            Dim groupedErrs = _Errors.Where(Function(e) e.IsAuth AndAlso e.FileSystem IsNot Nothing).ToList
 
             Dim errConcat As New Dictionary(Of FileSystem, List(Of ErrorInfo))
             For Each err As ErrorInfo In groupedErrs

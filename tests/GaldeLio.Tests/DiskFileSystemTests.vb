@@ -41,6 +41,7 @@ Public Class DiskFileSystemTests
     <Fact>
     Public Sub BackupRoundTrip()
         Assert.True(_fs.OpenAsync(_fs.Settings, Nothing).Result.Result)
+        Assert.True(_fs.IsOpen)
         _fs.VerifyAccessAsync.Wait()
         _fs.ConnectAsync.Wait()
         Assert.Equal(FileSystem.ConnectedStatusEnum.RunningConnected, _fs.ConnectedStatus)

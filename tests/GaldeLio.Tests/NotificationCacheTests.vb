@@ -20,9 +20,8 @@ Public Class NotificationCacheTests
         Dim params = cache.GetNextNotificationParams(TimeSpan.FromMinutes(5))
         Assert.Equal({NotificationTypeEnum.NBackupDestinationFilesCleanupAuthCredentialsError, NotificationTypeEnum.NBackupDestinationFilesCleanupError, NotificationTypeEnum.NBackupDestinationFilesCleanupStopped}, params.Select(Function(p) p.NotifyType).ToArray)
         Dim auth = params(0).Params.SimpleText
-        Assert.Contains("Folder (/backup/one)", auth)
-        Assert.Contains("Folder (/backup/two)", auth)
-        Assert.Contains("No more files will be backed up to these destinations:", auth)
+        Assert.DoesNotContain("/backup/one", auth)
+        Assert.Contains("No more files will be backed up to Folder (/backup/two).", auth)
         Dim errors = params(1).Params.SimpleText
         Assert.Contains("disk full", errors)
         Assert.DoesNotContain("disk gone", errors)
@@ -35,7 +34,7 @@ Public Class NotificationCacheTests
         Assert.Null(cache.GetNextNotificationParams(TimeSpan.Zero))
         cache.AddError(New NotificationCache.ErrorInfo With {.Exception = New Exception("again"), .FileSystem = fs1})
         Assert.Null(cache.GetNextNotificationParams(TimeSpan.FromMinutes(5)))
-        Assert.Equal(2, cache.GetNextNotificationParams(TimeSpan.Zero).Count)
+        Assert.Equal(NotificationTypeEnum.NBackupDestinationFilesCleanupError, cache.GetNextNotificationParams(TimeSpan.Zero).Single.NotifyType)
     End Sub
 
     <Fact>
@@ -47,7 +46,7 @@ Public Class NotificationCacheTests
         cache.AddError(New NotificationCache.ErrorInfo With {.Exception = New TimeoutException("slow")})
         Assert.Null(cache.GetNextNotificationParams(TimeSpan.Zero))
         cache.AddError(New NotificationCache.ErrorInfo With {.Exception = New TimeoutException("lasting"), .AppStopped = True})
-        Assert.Contains("lasting", cache.GetNextNotificationParams(TimeSpan.Zero).Last.Params.SimpleText)
+        Assert.Contains("lasting", cache.GetNextNotificationParams(TimeSpan.Zero).Single.Params.SimpleText)
         Assert.Throws(Of Exception)(Sub() cache.AddError(New NotificationCache.ErrorInfo))
         Assert.Throws(Of ArgumentNullException)(Sub() cache.AddPredicate(Nothing, Nothing))
     End Sub
