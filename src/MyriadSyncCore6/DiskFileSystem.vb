@@ -459,6 +459,12 @@ Public Class DiskFileSystem
                         End If
                     Catch ex As Exception
                         ___BRDebug.AppendException2(ex)
+                        ' A missing folder lists as empty. Any other failure, such as an
+                        ' unreachable or unreadable folder, is an error.
+                        If Not TypeOf ex Is DirectoryNotFoundException Then
+                            operation.ErrorInfo.Exception = ex
+                            operation.Result = FileSystemOperation.ResultEnum.Errored
+                        End If
                     End Try
 
                     'get files
@@ -471,10 +477,14 @@ Public Class DiskFileSystem
                         End If
                     Catch ex As Exception
                         ___BRDebug.AppendException2(ex)
+                        If Not TypeOf ex Is DirectoryNotFoundException Then
+                            operation.ErrorInfo.Exception = ex
+                            operation.Result = FileSystemOperation.ResultEnum.Errored
+                        End If
                     End Try
 
-                    ' Lazy lists are only created when a listing returned entries. Both empty
-                    ' folders and failed listings stop here with ResultItems and Result untouched.
+                    ' Lazy lists are only created when a listing returned entries. Empty, missing
+                    ' and failed folders stop here with ResultItems untouched.
                     If Not Folders.IsValueCreated AndAlso Not Files.IsValueCreated Then Exit Select
 
                     'set up the resultitems
@@ -532,12 +542,13 @@ Public Class DiskFileSystem
                     End If
 
                     Try
+                        ' A retry writes from the start of the destination, over what the failed
+                        ' attempt wrote.
+                        If AttemptCount > 1 Then operation.Destination.EntityStream.Seek(0, SeekOrigin.Begin)
                         ' FileShare.None makes the open fail while any other handle has the file
                         ' open. That failure is reported as Errored and retried.
                         Using FileStream As IO.FileStream = File.Open(Src, FileMode.Open, FileAccess.Read, FileShare.None)
-                            ' CInt overflows for files over Int32.MaxValue (2,147,483,647 bytes),
-                            ' so such files end in the general catch as Errored.
-                            Using RWPS As New ReadWriteProgressStream(operation.Destination.EntityStream, True, CInt(FileStream.Length))
+                            Using RWPS As New ReadWriteProgressStream(operation.Destination.EntityStream, True, FileStream.Length)
                                 ProgressStream = RWPS
                                 If operation.Progress IsNot Nothing Then
                                     AddHandler RWPS.WriteProgress, WriteHandler
@@ -555,7 +566,7 @@ Public Class DiskFileSystem
                     Catch tcex As Threading.Tasks.TaskCanceledException
                         operation.Result = FileSystemOperation.ResultEnum.Cancelled
                     Catch ocex As OperationCanceledException
-                        ' ignore
+                        operation.Result = FileSystemOperation.ResultEnum.Cancelled
                     Catch ex As Exception
                         operation.ErrorInfo.Exception = ex
                         operation.Result = FileSystemOperation.ResultEnum.Errored
@@ -565,9 +576,10 @@ Public Class DiskFileSystem
                             ' including errors and cancellation.
                             RemoveHandler ProgressStream.WriteProgress, WriteHandler
                         End If
-                        ' The caller's destination stream is disposed on success, error and
-                        ' cancellation alike. It cannot be written to again after this operation.
-                        operation.Destination.EntityStream?.Dispose()
+                        ' The caller's destination stream is disposed once no retry follows: on
+                        ' success, cancellation and the last error alike. It cannot be written to
+                        ' again after this operation.
+                        If operation.Result <> FileSystemOperation.ResultEnum.Errored OrElse AttemptCount >= Settings.OperationAttemptCount Then operation.Destination.EntityStream?.Dispose()
                     End Try
 
                 Case FileSystemOperation.OperationTypeEnum.WriteFile
@@ -600,9 +612,7 @@ Public Class DiskFileSystem
                             operation.Source.EntityStream = dskST
                         End If
 
-                        ' The same CInt limit applies here, so a source longer than 2,147,483,647
-                        ' bytes is reported as Errored.
-                        Dim Length As Integer = CInt(dskST.Length)
+                        Dim Length As Long = dskST.Length
                         ' FileMode.Create truncates any existing file at Dest before the copy.
                         Using FileStream As New IO.FileStream(Dest, FileMode.Create, FileAccess.ReadWrite, FileShare.None)
                             Using FSRWPS As New ReadWriteProgressStream(FileStream, True, Length)
@@ -635,7 +645,8 @@ Public Class DiskFileSystem
                         operation.Result = FileSystemOperation.ResultEnum.Cancelled
                         Exit Select
                     Catch ocex As OperationCanceledException
-                        ' ignore
+                        operation.Result = FileSystemOperation.ResultEnum.Cancelled
+                        Exit Select
                     Catch ex As Exception
                         operation.ErrorInfo.Exception = ex
                         operation.Result = FileSystemOperation.ResultEnum.Errored

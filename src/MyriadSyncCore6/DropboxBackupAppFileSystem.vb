@@ -161,6 +161,7 @@ Public Class DropboxBackupAppFileSystem
                 End If
             End If
         Catch ex As Exception
+            result = False
             LogMessage(AppLogItemStruct.SourceTypeEnum.FileSystem, "Dropbox", String.Format(My.Resources.InternetResources.AuthenticatingDropboxAccessFailedValueText, ex.Message), True, Nothing)
         Finally
             AppendExitMethod()
@@ -212,7 +213,8 @@ Public Class DropboxBackupAppFileSystem
 
         With DropboxSettings
             ' With no stored access token, the client starts from the refresh token and app key
-            ' alone.
+            ' alone. A client left by a failed open is released first.
+            _client?.Dispose()
             If .AccessToken Is Nothing Then
                 _client = New DropboxClient(.RefreshToken, .AppKey, config)
             Else
@@ -381,10 +383,13 @@ Public Class DropboxBackupAppFileSystem
                         End If
 
 
+                        ' A retry writes from the start of the destination, over what the failed
+                        ' attempt wrote.
+                        If attempt > 1 Then operation.Destination.EntityStream.Seek(0, SeekOrigin.Begin)
                         Using result = Await _client.Files.DownloadAsync(sourcePath)
 
                             Using input = Await result.GetContentAsStreamAsync
-                                Using progressStream As New ReadWriteProgressStream(operation.Destination.EntityStream, True, CInt(result.Response.Size))
+                                Using progressStream As New ReadWriteProgressStream(operation.Destination.EntityStream, True, CLng(result.Response.Size))
                                     destStream = progressStream
 
                                     If operation.Progress IsNot Nothing Then
@@ -407,6 +412,7 @@ Public Class DropboxBackupAppFileSystem
                     Catch ce As TaskCanceledException
                         operation.Result = FileSystemOperation.ResultEnum.Cancelled
                     Catch oce As OperationCanceledException
+                        operation.Result = FileSystemOperation.ResultEnum.Cancelled
                     Catch ex As Exception
                         operation.ErrorInfo.Exception = ex
                         operation.Result = FileSystemOperation.ResultEnum.Errored
@@ -471,6 +477,9 @@ Public Class DropboxBackupAppFileSystem
                             ElseIf writeError.IsNoWritePermission Then
                                 operation.Result = FileSystemOperation.ResultEnum.AuthError
                             ElseIf writeError.IsOther Then
+                                operation.Result = FileSystemOperation.ResultEnum.Errored
+                            Else
+                                ' So is any other write failure, such as a disallowed name.
                                 operation.Result = FileSystemOperation.ResultEnum.Errored
                             End If
                             operation.ErrorInfo.Exception = FEx
@@ -652,8 +661,9 @@ Public Class DropboxBackupAppFileSystem
 
 
             operation.AttemptCount += 1
-            ' OK and Cancelled end the loop. Only an Errored result has its error cleared and is
-            ' reset to OK before the next attempt, after BeginRetryAsync, which can itself cancel.
+            ' OK and Cancelled end the loop. Only an Errored result has its error and result items
+            ' cleared and is reset to OK before the next attempt, after BeginRetryAsync, which can
+            ' itself cancel.
             Select Case operation.Result
                 Case FileSystemOperation.ResultEnum.OK, FileSystemOperation.ResultEnum.Cancelled
                     Exit Do
@@ -668,6 +678,7 @@ Public Class DropboxBackupAppFileSystem
                             End If
 
                             operation.ErrorInfo = New FileSystemErrorInfo()
+                            operation.ResultItems = New List(Of FileSystemItem)
                             operation.Result = FileSystemOperation.ResultEnum.OK
                         End If
                     End If
@@ -808,6 +819,8 @@ Public Class DropboxBackupAppFileSystem
                                              operation.Source.LastWriteTimeUtc, True)
 
                     result = Await _client.Files.UploadAsync(rArgs, operation.Source.EntityStream)
+                Else
+                    ct.ThrowIfCancellationRequested()
                 End If
                 If operation.Progress IsNot Nothing Then
                     operation.Progress.CurrentActionProgress = 100

@@ -498,7 +498,8 @@ Public Class FTPFileSystem
                             operationReference.Result = FileSystemOperation.ResultEnum.Cancelled
 
                         Catch ex As OperationCanceledException
-                            ' Operation was cancelled during processing, but may have completed anyway.
+                            ' A cancelled listing is incomplete, so it is not reported as a folder.
+                            operationReference.Result = FileSystemOperation.ResultEnum.Cancelled
 
                         Catch ex As Exception
                             operationReference.ErrorInfo.Exception = ex
@@ -544,6 +545,9 @@ Public Class FTPFileSystem
                         End If
 
                         Try
+                            ' A retry writes from the start of the destination, over what the
+                            ' failed attempt wrote.
+                            If attempt > 1 Then operationReference.Destination.EntityStream.Seek(0, SeekOrigin.Begin)
                             remotePath = sourcePath
 
 
@@ -574,7 +578,8 @@ Public Class FTPFileSystem
                             operationReference.Result = FileSystemOperation.ResultEnum.Cancelled
 
                         Catch ex As OperationCanceledException
-                            ' Operation was cancelled during processing, but may have completed anyway.
+                            ' A cancelled download is partial, so it is not reported as done.
+                            operationReference.Result = FileSystemOperation.ResultEnum.Cancelled
 
                         Catch ex As Exception
                             operationReference.ErrorInfo.Exception = ex
@@ -584,9 +589,9 @@ Public Class FTPFileSystem
                             If resultStream IsNot Nothing Then
                                 RemoveHandler resultStream.WriteProgress, downloadProgressHandler
                             End If
-                            ' The destination stream is disposed after every attempt, whatever the
+                            ' The destination stream is disposed once no retry follows, whatever the
                             ' outcome, so callers must not use it afterwards.
-                            operationReference.Destination.EntityStream?.Dispose()
+                            If operationReference.Result <> FileSystemOperation.ResultEnum.Errored OrElse attempt >= Me.Settings.OperationAttemptCount Then operationReference.Destination.EntityStream?.Dispose()
 
                         End Try
 
@@ -597,7 +602,8 @@ Public Class FTPFileSystem
                         operationReference.InformationText = String.Format(BackupResources.BackingUpValueText, operationReference.Source.Name)
                         operationReference.IsActive = True
 
-                        Await Me.UploadFileAsync(operationReference, sourcePath, destPath)
+                        ' The source is a local file, so its own path goes up, not the server path.
+                        Await Me.UploadFileAsync(operationReference, Path.Combine(If(operationReference.Source?.Path, ""), If(operationReference.Source?.Name, "")), destPath)
 
 
                 End Select
@@ -721,7 +727,7 @@ Public Class FTPFileSystem
                         resultItem.Path = destPath
                         resultItem.IsFile = remoteEntity.Type = FtpObjectType.File
                         resultItem.Entity = remoteEntity
-                        resultItem.LastWriteTimeUtc = remoteEntity.Modified
+                        resultItem.LastWriteTimeUtc = operation.Source.LastWriteTimeUtc
 
                         ' Add to result list.
                         operation.ResultItems.Add(resultItem)
@@ -760,6 +766,8 @@ Public Class FTPFileSystem
                 RemoveHandler resultStream.ReadProgress, reportProgress
                 resultStream.Dispose()
             End If
+            ' A file opened here is closed again. A caller's stream stays open.
+            If operation.Source.EntityStream Is Nothing Then source?.Dispose()
 
             ___BRDebug.ExitMethod2(bcUpload, operation.Result.ToString)
 

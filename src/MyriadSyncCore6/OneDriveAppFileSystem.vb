@@ -64,8 +64,9 @@ Public Class OneDriveAppFileSystem
             _httpClient = httpClient
             _disposeHttpClient = disposeHttpClient
         Else
-            _httpClient = New HttpClient
-            ' The infinite timeout replaces the default 100-second limit.
+            ' Graph's own handlers (retry, redirect) are kept. The infinite timeout replaces the
+            ' default 100-second limit.
+            _httpClient = GraphClientFactory.Create()
             _httpClient.Timeout = System.Threading.Timeout.InfiniteTimeSpan
 
             _disposeHttpClient = True
@@ -168,7 +169,8 @@ Public Class OneDriveAppFileSystem
                                                       End Function)
 
         If _client IsNot Nothing Then _client.Dispose()
-        _client = New GraphServiceClient(_credential, _scopes)
+        ' With no HttpClient (the parameterless constructor) Graph makes its own.
+        _client = New GraphServiceClient(_httpClient, _credential, _scopes)
 
         Dim accounts = Await _publicApp.GetAccountsAsync()
         ' This is Nothing when no cached account has the stored identifier. The silent acquire in
@@ -211,9 +213,8 @@ Public Class OneDriveAppFileSystem
         ThrowIfClosed()
 
         Try
-            ' This path is resolved from the drive root, whereas the operations resolve paths from
-            ' the app folder.
-            Dim target As DriveItem = Await _client.Drives(_drive.Id).Root.ItemWithPath(item.Path).GetAsync()
+            ' The path is resolved from the app folder, as the operations resolve theirs.
+            Dim target As DriveItem = Await _client.Drives(_drive.Id).Items(_appRootFolder.Id).ItemWithPath(item.Path).GetAsync()
 
             ' Entity is set only when a modification time is present. Otherwise the call reports
             ' False with no exception.
@@ -509,7 +510,7 @@ Public Class OneDriveAppFileSystem
                         operation.Result = FileSystemOperation.ResultEnum.Cancelled
                         Exit Select
                     Catch ex As OperationCanceledException
-                        ' Nothing
+                        operation.Result = FileSystemOperation.ResultEnum.Cancelled
                         Exit Select
                     Catch ex As ServiceException When ex.ResponseStatusCode = 404
                         AppendException2(ex)
@@ -578,7 +579,7 @@ Public Class OneDriveAppFileSystem
                     Catch ex As TaskCanceledException
                         operation.Result = FileSystemOperation.ResultEnum.Cancelled
                     Catch ex As OperationCanceledException
-                        ' Nothing
+                        operation.Result = FileSystemOperation.ResultEnum.Cancelled
                     Catch ex As ODataError When ex.ResponseStatusCode = 401
                         operation.Result = FileSystemOperation.ResultEnum.Errored
                         operation.ErrorInfo.Exception = ex
@@ -640,8 +641,8 @@ Public Class OneDriveAppFileSystem
     End Function
 
     Public Async Function RefreshTokenAsync(setResult As Boolean) As Task
-        ' The stored identifier is passed to the string overload of AcquireTokenSilent.
-        Dim auth = Await _publicApp.AcquireTokenSilent(_scopes, GetSettings.AccountIdentifier).ExecuteAsync()
+        ' The stored identifier names the cached account to refresh.
+        Dim auth = Await _publicApp.AcquireTokenSilent(_scopes, Await _publicApp.GetAccountAsync(GetSettings.AccountIdentifier)).ExecuteAsync()
         If setResult = True Then
             Await OnAuthenticationResultAsync(auth, True)
         End If

@@ -88,6 +88,11 @@ Public Class DiskFileSystemTests
         Assert.Equal(ResultType.OK, Run(OpType.CreateFolder, "new", Nothing).Result)
         Assert.True(Run(OpType.GetFolder, "new", Nothing).ResultItems.Single.IsFolder)
         Assert.Equal(ResultType.OK, Run(OpType.CreateFolder, "new", Nothing).Result)
+
+        ' A folder that cannot be listed (here a file) is an error, not an empty folder.
+        _fs.Settings.OperationAttemptCount = 1
+        File.WriteAllText(Path.Combine(_fs.GetSettings.Path, "file"), "")
+        Assert.Equal(ResultType.Errored, Run(OpType.ListFolder, "file", Nothing).Result)
     End Sub
 
     <Fact>
@@ -120,6 +125,24 @@ Public Class DiskFileSystemTests
             Assert.Equal(1, op.AttemptCount)
         End Using
         Assert.Contains("MY000003.wav backup aborted", _fs.LastOperationDescription)
+
+        ' A sparse file just over 2 GiB, read and written until the progress of the first write
+        ' cancels.
+        Dim big = Path.Combine(_fs.GetSettings.Path, "music", "Big.wav")
+        Directory.CreateDirectory(Path.GetDirectoryName(big))
+        Using f = File.Create(big)
+            f.SetLength(CLng(Integer.MaxValue) + 1)
+        End Using
+        For Each type In {OpType.ReadFileContent, OpType.WriteFile}
+            Using cts As New CancellationTokenSource, source = If(type = OpType.WriteFile, File.OpenRead(big), Nothing)
+                Dim progress As New Common6.ProgressClass
+                AddHandler progress.PropertyChanged, Sub(sender, e) cts.Cancel()
+                Dim op As New FileSystemOperation With {.OperationType = type, .CancelTokenSource = cts, .Progress = progress,
+                    .Source = New FileSystemItem("Big.wav") With {.Path = "music", .EntityStream = source},
+                    .Destination = New FileSystemItem("Copy.wav") With {.Path = "music", .EntityStream = Stream.Null}}
+                Assert.Equal(ResultType.Cancelled, _fs.RunOperationAsync(op).Result.Result)
+            End Using
+        Next
     End Sub
 
     <Fact>

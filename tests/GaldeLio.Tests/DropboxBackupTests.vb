@@ -105,6 +105,58 @@ Public Class DropboxBackupTests
     End Function
 
     <Fact>
+    Public Async Function CancellingUploadsAndDownloadsEndsThemCancelled() As Task
+        Dim fs = Await OpenAsync()
+        Using cts As New Threading.CancellationTokenSource
+            cts.Cancel()
+            Dim w = Await fs.RunOperationAsync(New Op With {.OperationType = Op.OperationTypeEnum.WriteFile, .Source = Item("A.wav", New MemoryStream({1})), .Destination = Item("A.wav"), .CancelTokenSource = cts})
+            Assert.Equal(Op.ResultEnum.Cancelled, w.Result)
+            Assert.False(w.DidSomething OrElse File.Exists(Path.Combine(_audio, "A.wav")))
+        End Using
+
+        ' A sparse file just over 2 GiB, cancelled from the progress of its first write.
+        Directory.CreateDirectory(_audio)
+        Using f = File.Create(Path.Combine(_audio, "Big.wav"))
+            f.SetLength(CLng(Integer.MaxValue) + 1)
+        End Using
+        Using cts As New Threading.CancellationTokenSource
+            Dim progress As New Common6.ProgressClass
+            AddHandler progress.PropertyChanged, Sub(sender, e) cts.Cancel()
+            Dim r = Await fs.RunOperationAsync(New Op With {.OperationType = Op.OperationTypeEnum.ReadFileContent, .Source = Item("Big.wav"), .Destination = New FileSystemItem With {.EntityStream = Stream.Null}, .CancelTokenSource = cts, .Progress = progress})
+            Assert.Equal(Op.ResultEnum.Cancelled, r.Result)
+        End Using
+    End Function
+
+    ''' <summary>A download destination whose first write lands and then fails, as a dropped connection does.</summary>
+    Private Class FailsOnceStream
+        Inherits MemoryStream
+        Private _failed As Boolean
+        Public Overrides Sub Write(buffer() As Byte, offset As Integer, count As Integer)
+            MyBase.Write(buffer, offset, count)
+            If Not _failed Then
+                _failed = True
+                Throw New IOException("The connection dropped.")
+            End If
+        End Sub
+    End Class
+
+    <Fact>
+    Public Async Function AFailedDownloadIsRetriedFromTheStart() As Task
+        Directory.CreateDirectory(_audio)
+        File.WriteAllText(Path.Combine(_audio, "A.wav"), "RIFF audio")
+        Dim settings = NewSettings()
+        settings.OperationAttemptCount = 2
+        settings.OperationDelay = 5
+        Dim fs = Await OpenAsync(settings)
+        Dim back As New FailsOnceStream
+        Dim r = Await Run(fs, Op.OperationTypeEnum.ReadFileContent, Item("A.wav"), New FileSystemItem With {.EntityStream = back})
+        Assert.Equal(Op.ResultEnum.OK, r.Result)
+        Assert.Equal(2, r.AttemptCount)
+        Assert.Equal("RIFF audio", Text.Encoding.ASCII.GetString(back.ToArray))
+        Assert.Single(r.ResultItems)
+    End Function
+
+    <Fact>
     Public Async Function ListingFiltersThenLimitsAcrossPages() As Task
         Directory.CreateDirectory(_audio)
         For Each n In {"a.wav", "b.txt", "c.wav", "d.wav", "e.wav"}

@@ -114,6 +114,26 @@ Public Class FTPFileSystemTests
     End Function
 
     <Fact>
+    Public Async Function AFileGivenByItsLocalPathIsUploadedAndReleased() As Task
+        Dim local = Path.Combine(Path.GetTempPath, "galdelio-local-" & Guid.NewGuid.ToString("N"))
+        Directory.CreateDirectory(local)
+        File.WriteAllText(Path.Combine(local, "c.zip"), "zip c")
+        Try
+            Dim fs = Await OpenAsync("local")
+            Await fs.ConnectAsync()
+            ' Twice: the first upload must not keep the local file locked.
+            For i = 1 To 2
+                Dim write = Await Run(fs, OperationTypeEnum.WriteFile, New FileSystemItem("c.zip") With {.Path = local}, New FileSystemItem("c.zip"))
+                Assert.Equal(ResultEnum.OK, write.Result)
+            Next
+            Assert.Equal("zip c", File.ReadAllText(Path.Combine(_server.Root, "local", "c.zip")))
+            Await fs.CloseAsync()
+        Finally
+            Directory.Delete(local, True)
+        End Try
+    End Function
+
+    <Fact>
     Public Async Function AWrongPasswordFailsTheConnectWithAnAuthError() As Task
         Dim fs = Await OpenAsync("auth", "wrong")
         Await Assert.ThrowsAsync(Of FtpAuthenticationException)(Function() fs.ConnectAsync())
