@@ -26,11 +26,11 @@ Public Class NumberEqualsValueConverter
 
     Public Function ConvertBack(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.ConvertBack
         ' Checking writes the parameter back exactly as given, so a XAML string parameter
-        ' stays a string. Unchecking writes 0.
+        ' stays a string. Unchecking leaves the source as it is.
         If value.Equals(True) Then 'Only change the underlying value if it's true, otherwise it's no longer equal...
             Return parameter
         Else
-            Return 0
+            Return Binding.DoNothing
         End If
     End Function
 

@@ -14,8 +14,8 @@ Class PrefixValueConverter
         Dim converterParam As Integer
 
         ' The parameter is the maximum number of characters, so "3" turns "Hello" into "Hel".
-        ' A parameter that is not an integer returns the whole string.
-        If Integer.TryParse(parameter.ToString(), converterParam) AndAlso str.Length > converterParam Then
+        ' A missing parameter, or one that is not an integer, returns the whole string.
+        If Integer.TryParse(parameter?.ToString(), converterParam) AndAlso str.Length > converterParam Then
             Return str.Substring(0, converterParam)
         Else
             Return str

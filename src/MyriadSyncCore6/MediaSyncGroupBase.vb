@@ -41,7 +41,7 @@ Public MustInherit Class MediaSyncGroupBase
   Public Property LastSyncDateUtc As DateTime = New Date(1800, 1, 1)
 
   ' Count of pending changes
-  Private Property ChangeFlag As Integer
+  Private ChangeFlag As Integer
   Public Sub IncrementChange()
     Interlocked.Increment(ChangeFlag)
   End Sub

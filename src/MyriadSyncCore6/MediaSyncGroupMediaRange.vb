@@ -111,6 +111,7 @@ Public Class MediaSyncGroupMediaRange
   Public Overrides Async Function GetMediaItemsAsync(useSyncDate As Boolean) As Task(Of List(Of MediaItemModifiedInfo))
     ___BRDebug.EnterMethod2(___BRDebug.DebugMode, "")
     Dim items = New List(Of MediaItemModifiedInfo)
+    Dim previousSyncDateUtc = LastSyncDateUtc
 
     Try
       Using connection = Await MyriadDatabase.FileLocations.SqlConnectionSettings.GetDatabaseConnectionAsync(MyriadDatabase.DatabaseName, True)
@@ -146,6 +147,8 @@ Public Class MediaSyncGroupMediaRange
         End Using
       End Using
     Catch ex As Exception
+      ' A failed read returns no items, so the next sync starts from the old date again.
+      LastSyncDateUtc = previousSyncDateUtc
       ___BRDebug.AppendException2(ex)
       Throw
     Finally

@@ -127,6 +127,7 @@ Namespace MyriadSyncCore6
         Public Overrides Async Function GetMediaItemsAsync(useSyncDate As Boolean) As Task(Of List(Of MediaItemModifiedInfo))
             ___BRDebug.EnterMethod2(___BRDebug.DebugMode, "")
             Dim miList As New List(Of MediaItemModifiedInfo)
+            Dim previousSyncDateUtc = LastSyncDateUtc
 
             Try
                 Using sqlConn = Await MyriadDatabase.FileLocations.SqlConnectionSettings.GetDatabaseConnectionAsync(MyriadDatabase.DatabaseName, True)
@@ -164,6 +165,8 @@ Namespace MyriadSyncCore6
                 End Using
 
             Catch ex As Exception
+                ' A failed read returns no items, so the next sync starts from the old date again.
+                LastSyncDateUtc = previousSyncDateUtc
                 ___BRDebug.AppendException2(ex)
                 ' A bare Throw keeps the original stack trace after logging.
                 Throw

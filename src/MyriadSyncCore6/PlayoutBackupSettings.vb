@@ -485,7 +485,8 @@ Public Class PlayoutBackupSettings
         ' Order and sort by options - LIKE IN THE CONTROL
         Me.FileSystems = New ObjectModel.ObservableCollection(Of FileSystem)(From fs In src Order By $"{fs.Name} ({fs.Settings.InfoText})")
 
-        ' same for sync items
+        ' same for sync items, which replace any read before
+        Me.MediaSyncItems.Clear()
         Dim elSyncItems = elSettings.Element("syncItems")
         If elSyncItems IsNot Nothing Then
             For Each item In elSyncItems.Elements("syncGroup")
@@ -497,7 +498,6 @@ Public Class PlayoutBackupSettings
                     Case SyncItemTypesEnum.MediaRange
                         Dim i As New MediaSyncGroupMediaRange
                         i.ReadFromXElement(item)
-                        ' Groups are appended to whatever MediaSyncItems already holds.
                         Me.MediaSyncItems.Add(i)
                     Case SyncItemTypesEnum.MediaItemType
 

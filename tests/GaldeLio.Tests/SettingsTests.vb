@@ -77,6 +77,9 @@ Public Class SettingsTests
         Dim g = DirectCast(Assert.Single(r.MediaSyncItems), MediaSyncGroupMediaRange)
         Assert.Equal({100, 199}, {g.MediaStartID, g.MediaEndID})
         Assert.Equal(New Date(2024, 5, 1, 12, 0, 0), g.LastSyncDateUtc)
+        ' Loading again into the same instance replaces the groups.
+        Assert.Equal(Loaded, r.LoadProfileAsync("Studio", Nothing, False, True).Result)
+        Assert.Single(r.MediaSyncItems)
     End Sub
 
     <Fact>

@@ -105,6 +105,20 @@ Public Class StationDatabaseTests
     End Function
 
     <Fact>
+    Public Async Function AFailedReadLeavesTheSyncDateAsItWas() As Task
+        _sql.Exec("ALTER TABLE [Media] RENAME TO [MediaAway]")
+        Try
+            For Each group As MediaSyncGroupBase In {New MediaSyncGroupMediaType With {.MyriadDatabase = _sql.Database, .LastSyncDateUtc = T0},
+                                                     New MediaSyncGroupMediaRange With {.MyriadDatabase = _sql.Database, .LastSyncDateUtc = T0}}
+                Await Assert.ThrowsAsync(Of SqlException)(Function() group.GetMediaItemsAsync(True))
+                Assert.Equal(T0, group.LastSyncDateUtc)
+            Next
+        Finally
+            _sql.Exec("ALTER TABLE [MediaAway] RENAME TO [Media]")
+        End Try
+    End Function
+
+    <Fact>
     Public Async Function MediaTypeGroupIdsAndMembershipComeFromTheMediaTable() As Task
         AddMedia()
         Dim type As New MediaSyncGroupMediaType With {.MyriadDatabase = _sql.Database, .MediaItemType = MediaItemTypes.Audio}
