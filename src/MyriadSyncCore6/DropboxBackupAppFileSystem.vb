@@ -476,10 +476,9 @@ Public Class DropboxBackupAppFileSystem
                                 operation.Result = FileSystemOperation.ResultEnum.QuotaError
                             ElseIf writeError.IsNoWritePermission Then
                                 operation.Result = FileSystemOperation.ResultEnum.AuthError
-                            ElseIf writeError.IsOther Then
-                                operation.Result = FileSystemOperation.ResultEnum.Errored
                             Else
-                                ' So is any other write failure, such as a disallowed name.
+                                ' Any other write failure, such as a disallowed name, is a general
+                                ' error.
                                 operation.Result = FileSystemOperation.ResultEnum.Errored
                             End If
                             operation.ErrorInfo.Exception = FEx

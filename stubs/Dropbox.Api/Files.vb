@@ -40,7 +40,6 @@ Namespace Dropbox.Api.Files
         Public Property IsConflict As Boolean
         Public Property IsInsufficientSpace As Boolean
         Public Property IsNoWritePermission As Boolean
-        Public Property IsOther As Boolean
     End Class
 
     Public Class GetMetadataError
