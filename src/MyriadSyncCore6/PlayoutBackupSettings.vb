@@ -348,7 +348,7 @@ Public Class PlayoutBackupSettings
         ' writing.
         If Me._SettingsFilename = "" Then
             Await Task.CompletedTask
-            ___BRDebug.ExitMethod2(DebugMode.Lib, "No settings filename", "SaveProfileAsync", "D:\Developer\Repos\MyriadPlayout6\Tools\MyriadSyncCore6\PlayoutBackupSettings.vb", 105)
+            ___BRDebug.ExitMethod2(DebugMode.Lib, "No settings filename")
             Return False
         Else
             ' Create the xml document containing the settings
@@ -383,7 +383,7 @@ Public Class PlayoutBackupSettings
 
     Public Async Function ReadFromXElementAsync(el As XElement, readNotifications As Boolean, showLegacyWarning As Boolean) As Threading.Tasks.Task(Of Boolean)
         ' Read settings from the XElement
-        ___BRDebug.EnterMethod2(DebugMode.Lib, "", "ReadFromXElementAsync", "D:\Developer\Repos\MyriadPlayout6\Tools\MyriadSyncCore6\PlayoutBackupSettings.vb", 156)
+        ___BRDebug.EnterMethod2(DebugMode.Lib, "")
 
         ' Only the root name syncSettings is rejected. A root of any other name is read as current
         ' settings.
@@ -392,11 +392,11 @@ Public Class PlayoutBackupSettings
             ' Display error message
             If showLegacyWarning Then ___BRDebug.ReportError(Global.GaldeLio.My.Resources.BackupResources.ReadingPlayoutBackupSettingsErrorText, String.Format(Global.GaldeLio.My.Resources.BackupResources.MigrationOfLegacySettingsToThisVersionNotSupportedErrorText, vbLf), False)
 
-            ___BRDebug.ExitMethod2(DebugMode.Lib, "Legacy settings not supported", "ReadFromXElementAsync", "D:\Developer\Repos\MyriadPlayout6\Tools\MyriadSyncCore6\PlayoutBackupSettings.vb", 162)
+            ___BRDebug.ExitMethod2(DebugMode.Lib, "Legacy settings not supported")
             Return False
         ElseIf el Is Nothing Then
             'No settings at all
-            ___BRDebug.ExitMethod2(DebugMode.Lib, "No settings element", "ReadFromXElementAsync", "D:\Developer\Repos\MyriadPlayout6\Tools\MyriadSyncCore6\PlayoutBackupSettings.vb", 167)
+            ___BRDebug.ExitMethod2(DebugMode.Lib, "No settings element")
             Return False
         End If
 
@@ -434,9 +434,9 @@ Public Class PlayoutBackupSettings
                         fs.Settings.InfoText = s.Path
                     Case "DropboxBackupApp"
                         Dim s As New DropboxBackupAppFileSystemSettings
-                        s.AppName = "Myriad Playout Backup"
-                        s.AppKey = "YOUR_DROPBOX_APP_KEY"
-                        s.AppSecret = "YOUR_DROPBOX_APP_SECRET"
+                        s.AppName = MYRIAD_BACKUP_APPNAME
+                        s.AppKey = DROPBOX_APP_KEY
+                        s.AppSecret = DROPBOX_APP_SECRET
                         s.ReadFromXElement(elDest.Element("settings"))
                         fs = New GaldeLio.MyriadSyncCore6.DropboxBackupAppFileSystem
                         fs.Settings = s
@@ -509,7 +509,7 @@ Public Class PlayoutBackupSettings
         If readNotifications Then
             ' Needs _MyriadDatabase, which only LoadProfileAsync sets. Calling this method
             ' directly with readNotifications True and no database loaded fails here.
-            Dim result = Await Me._MyriadDatabase.NotificationManager.Storage.ReadSubscriptionsAsync(CType(310000, NotificationClassEnum), Nothing)
+            Dim result = Await Me._MyriadDatabase.NotificationManager.Storage.ReadSubscriptionsAsync(NotificationClassEnum.BackupDestination, Nothing)
             ' When the store returns nothing, NotificationSubscriptions keeps whatever it held
             ' before.
             If result Is Nothing OrElse result.Result Is Nothing Then
@@ -525,7 +525,7 @@ Public Class PlayoutBackupSettings
                     ' the class gets a subscription if none exists yet.
                     If sbType = 0 Then
                         'do nothing
-                    ElseIf Subscription.GetNotificationClassForType(sbType) <> 310000 Then
+                    ElseIf Subscription.GetNotificationClassForType(sbType) <> NotificationClassEnum.BackupDestination Then
                         'do nothing
                     ElseIf sbType Mod 1000 = 0 Then
                         'do nothing
@@ -540,14 +540,14 @@ Public Class PlayoutBackupSettings
                 Next notiType
 
                 'Only keep subscriptions of this notification class and sort by channel reference and notification type
-                subscriptions.RemoveAll(Function(s) s.NotificationClass <> 310000)
+                subscriptions.RemoveAll(Function(s) s.NotificationClass <> NotificationClassEnum.BackupDestination)
                 ' The entries of other classes were removed first. The result is ordered by
                 ' channel reference, then notification type.
                 Me.NotificationSubscriptions = (From s In subscriptions Order By s.ChannelReference, s.NotificationType).ToList
             End If
         End If
 
-        ___BRDebug.ExitMethod2(DebugMode.Lib, "", "ReadFromXElementAsync", "D:\Developer\Repos\MyriadPlayout6\Tools\MyriadSyncCore6\PlayoutBackupSettings.vb", 302)
+        ___BRDebug.ExitMethod2(DebugMode.Lib, "")
         Return True
     End Function
 
@@ -559,7 +559,7 @@ Public Class PlayoutBackupSettings
     'The settings are stored in the local files directory of the profile
     'The settings file itself is called "PlayoutBackupSettings.xml"
     Public Async Function LoadProfileAsync(profile As String, myriadDatabase As MyriadDatabase, readNotifications As Boolean, silentMode As Boolean) As Threading.Tasks.Task(Of SharedSettings.LoadSettingsResultEnum)
-        ___BRDebug.EnterMethod2(DebugMode.Lib, "ProfileName:" & profile, "LoadProfileAsync", "D:\Developer\Repos\MyriadPlayout6\Tools\MyriadSyncCore6\PlayoutBackupSettings.vb", 32)
+        ___BRDebug.EnterMethod2(DebugMode.Lib, "ProfileName:" & profile)
 
         Me._ProfileName = profile
         Me._MyriadDatabase = myriadDatabase
@@ -573,7 +573,7 @@ Public Class PlayoutBackupSettings
             Me._ProfileName = "Profile1" 'Default profile
         End If
 
-        Dim localFilesDirectory = MediaEngCoreShared.GetMyriadLocalFilesDirectory(Me._ProfileName, CType(6, MediaEngCoreShared.MyriadVersionEnum))
+        Dim localFilesDirectory = MediaEngCoreShared.GetMyriadLocalFilesDirectory(Me._ProfileName, MediaEngCoreShared.MyriadVersionEnum.V6)
 
         'Make sure that the directory exists - if it doesn't create it
         Try
@@ -584,14 +584,14 @@ Public Class PlayoutBackupSettings
         Catch ex As Exception
             ___BRDebug.ReportError(String.Format(Global.GaldeLio.My.Resources.GeneralResources.CreatingTheFileLocationValueErrorText, localFilesDirectory), ex, silentMode)
             ___BRDebug.ExitMethod()
-            ' Results used here: -1 when the file was read, or the default file was written. 0
-            ' when the file could not be read or was rejected. 1 when the directory or the first
-            ' file could not be created.
-            Return CType(1, SharedSettings.LoadSettingsResultEnum)
+            ' Results used here: Loaded when the file was read, or the default file was written.
+            ' ReadFailed when the file could not be read or was rejected. NotCreated when the
+            ' directory or the first file could not be created.
+            Return SharedSettings.LoadSettingsResultEnum.NotCreated
         End Try
 
         'The settings file is stored in that directory
-        Me._SettingsFilename = localFilesDirectory & "\PlayoutBackupSettings.xml"
+        Me._SettingsFilename = localFilesDirectory & "\" & PLAYOUTBACKUP_SETTINGS_FILENAME
 
         ' Load the settings from the settings xml file if it exists
         If File.Exists(Me._SettingsFilename) Then
@@ -606,9 +606,9 @@ Public Class PlayoutBackupSettings
             Catch ex As System.Exception
                 ___BRDebug.ReportError(String.Format(Global.GaldeLio.My.Resources.GeneralResources.ReadingSettingsFromFilenameErrorText, Me._SettingsFilename), ex, silentMode)
                 ___BRDebug.ExitMethod()
-                ' An open or parse failure returns 0 and leaves the current values untouched,
-                ' apart from the cleared destinations.
-                Return CType(0, SharedSettings.LoadSettingsResultEnum)
+                ' An open or parse failure returns ReadFailed and leaves the current values
+                ' untouched, apart from the cleared destinations.
+                Return SharedSettings.LoadSettingsResultEnum.ReadFailed
             End Try
 
             Dim success As Boolean
@@ -618,9 +618,9 @@ Public Class PlayoutBackupSettings
             End If
 
             If success Then
-                Return CType(-1, SharedSettings.LoadSettingsResultEnum)
+                Return SharedSettings.LoadSettingsResultEnum.Loaded
             Else
-                Return CType(0, SharedSettings.LoadSettingsResultEnum)
+                Return SharedSettings.LoadSettingsResultEnum.ReadFailed
             End If
         Else
             ' Save default settings so that the settings file gets created for the first time
@@ -629,9 +629,9 @@ Public Class PlayoutBackupSettings
             ' The first save always runs with silentMode False, so a write error is reported even
             ' when loading silently.
             If success Then
-                Return CType(-1, SharedSettings.LoadSettingsResultEnum)
+                Return SharedSettings.LoadSettingsResultEnum.Loaded
             Else
-                Return CType(1, SharedSettings.LoadSettingsResultEnum)
+                Return SharedSettings.LoadSettingsResultEnum.NotCreated
             End If
         End If
     End Function
