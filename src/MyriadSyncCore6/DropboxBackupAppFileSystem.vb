@@ -554,7 +554,7 @@ Public Class DropboxBackupAppFileSystem
                     Dim r As Files.ListFolderResult = Nothing
                     Dim HasFilterCallback As Boolean = FilterItemMethod IsNot Nothing
 
-                    Dim HasCountLimit As Integer = operation.MaxListResults
+                    Dim countLimit As Integer = operation.MaxListResults
                     Dim countLimitReached As Boolean
 
 
@@ -595,7 +595,7 @@ Public Class DropboxBackupAppFileSystem
                             End If
 
 
-                            If HasCountLimit > 0 AndAlso operation.ResultItems.Count = HasCountLimit Then
+                            If countLimit > 0 AndAlso operation.ResultItems.Count = countLimit Then
                                 countLimitReached = True
                                 Exit For
                             End If
@@ -644,7 +644,7 @@ Public Class DropboxBackupAppFileSystem
                                 End If
 
 
-                                If HasCountLimit > 0 AndAlso operation.ResultItems.Count = HasCountLimit Then
+                                If countLimit > 0 AndAlso operation.ResultItems.Count = countLimit Then
                                     Exit Do
                                 End If
 
@@ -744,7 +744,7 @@ Public Class DropboxBackupAppFileSystem
             ' Files over 150 MiB (157,286,400 bytes) go up in 4 MiB chunks through an upload
             ' session, because the Dropbox API caps single-request uploads at 150 MB. Smaller
             ' files go up in one request.
-            If operation.Source.EntityStream.Length > (150 * 1024 * 1024) Then
+            If operation.Source.EntityStream.Length > DROPBOX_SINGLE_UPLOAD_LIMIT Then
                 CHUNK_SIZE = 4 * 1024 * 1024
                 ReDim buffer(0 To CHUNK_SIZE - 1)
                 sessionId = ""
