@@ -178,13 +178,13 @@ Public Class DiskFileSystem
                         ' any missing parent folders.
                         Directory.CreateDirectory(GetSettings().Path)
                         _isOpen = True
-                    Catch notimportant As Exception
+                    Catch ex As Exception
                         Me.Settings.IsAuthenticated = False
                         ConnectedStatus = ConnectedStatusEnum.Disconnected
                         ' Authentication and connection state are cleared before throwing, so a
                         ' failed open leaves the file system disconnected. The original exception
                         ' becomes the inner exception.
-                        Throw New InvalidOperationException(String.Format(MyriadDatabaseCore6.My.Resources.BackupResources.DirectoryValueIsInvalidErrorText, GetSettings().Path), notimportant)
+                        Throw New InvalidOperationException(String.Format(MyriadDatabaseCore6.My.Resources.BackupResources.DirectoryValueIsInvalidErrorText, GetSettings().Path), ex)
                     End Try
                 End If
 
@@ -600,7 +600,7 @@ Public Class DiskFileSystem
                         If Not Directory.Exists(di_destpath) Then Directory.CreateDirectory(di_destpath)
 
                         If operation.Source.EntityStream IsNot Nothing Then
-                            dskST = CType(operation.Source.EntityStream, System.IO.Stream)
+                            dskST = operation.Source.EntityStream
                             ' A supplied stream is rewound so every attempt copies from byte 0. A
                             ' stream that cannot seek throws here and is reported as Errored.
                             dskST.Seek(0, SeekOrigin.Begin)

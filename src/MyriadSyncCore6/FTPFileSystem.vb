@@ -80,7 +80,7 @@ Public Class FTPFileSystem
     ''' </summary>
     Public Sub Log(ByVal entry As FtpLogEntry) Implements IFtpLogger.Log
         If ___BRDebug.DebugEnabled = True Then
-            ___BRDebug.Append2(5, String.Format("{0}: {1}", entry.Severity, entry.Message))
+            ___BRDebug.Append2(DebugMode.Custom5, String.Format("{0}: {1}", entry.Severity, entry.Message))
             If entry.Exception IsNot Nothing Then
                 ___BRDebug.AppendException2(entry.Exception)
             End If
@@ -264,7 +264,7 @@ Public Class FTPFileSystem
         Dim operationReference = operation
 
         If operationReference Is Nothing = False Then
-            ___BRDebug.EnterMethod2(5, String.Format("Operation: {0}", operationReference.OperationType))
+            ___BRDebug.EnterMethod2(DebugMode.Custom5, String.Format("Operation: {0}", operationReference.OperationType))
 
             Dim operationTimer As Stopwatch = Stopwatch.StartNew()
 
@@ -293,8 +293,8 @@ Public Class FTPFileSystem
 
             destPath = Me._ftpServerFolderPath & destPath
 
-            ___BRDebug.Append2(5, String.Format("Source: {0}", sourcePath))
-            ___BRDebug.Append2(5, String.Format("Dest: {0}", destPath))
+            ___BRDebug.Append2(DebugMode.Custom5, String.Format("Source: {0}", sourcePath))
+            ___BRDebug.Append2(DebugMode.Custom5, String.Format("Dest: {0}", destPath))
 
             ' At least one attempt is made even when OperationAttemptCount is zero or negative.
             Dim maxAttempt As Integer = Math.Max(Me.Settings.OperationAttemptCount, 1)
@@ -639,7 +639,7 @@ Public Class FTPFileSystem
 
             Dim elapsedTime = operationTimer.Elapsed
 
-            ___BRDebug.ExitMethod2(5, String.Format("{0} {1} Elapsed: {2}ms", operationReference.OperationType, operationReference.Source?.Name, elapsedTime.TotalMilliseconds))
+            ___BRDebug.ExitMethod2(DebugMode.Custom5, String.Format("{0} {1} Elapsed: {2}ms", operationReference.OperationType, operationReference.Source?.Name, elapsedTime.TotalMilliseconds))
         End If
 
         Return operationReference
@@ -652,8 +652,7 @@ Public Class FTPFileSystem
     ''' </summary>
     Public Async Function UploadFileAsync(operation As FileSystemOperation, sourcePath As String, destPath As String) As Task
 
-        Const bcUpload As DebugMode = CType(5, DebugMode)
-        ___BRDebug.EnterMethod2(bcUpload, "")
+        ___BRDebug.EnterMethod2(DebugMode.Custom5, "")
 
         Dim source As Stream = Nothing
         Dim resultStream As ReadWriteProgressStream = Nothing
@@ -676,7 +675,6 @@ Public Class FTPFileSystem
             Else
                 source = New FileStream(sourcePath, FileMode.Open, FileAccess.Read, FileShare.None)
             End If
-            Dim fileSize As ULong = source.Length
 
 
             Using progressStream As New ReadWriteProgressStream(source)
@@ -685,8 +683,6 @@ Public Class FTPFileSystem
                 If operation.Progress IsNot Nothing Then
                     AddHandler progressStream.ReadProgress, reportProgress
                 End If
-
-                Dim destLength As ULong = progressStream.Length
 
                 ' If the client was cleared by CloseAsync, the method returns with Result
                 ' unchanged. The Using block still disposes the progress stream.
@@ -769,7 +765,7 @@ Public Class FTPFileSystem
             ' A file opened here is closed again. A caller's stream stays open.
             If operation.Source.EntityStream Is Nothing Then source?.Dispose()
 
-            ___BRDebug.ExitMethod2(bcUpload, operation.Result.ToString)
+            ___BRDebug.ExitMethod2(DebugMode.Custom5, operation.Result.ToString)
 
         End Try
 

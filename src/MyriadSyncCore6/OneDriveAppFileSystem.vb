@@ -159,8 +159,6 @@ Public Class OneDriveAppFileSystem
         _publicApp = PublicClientApplicationBuilder.Create(GetSettings.AppID).WithRedirectUri("http://localhost").Build()
         Await CreateTokenCacheAsync(_publicApp.UserTokenCache)
 
-        Dim accountName = GetSettings.AccountName
-
         ' The token is read from the settings on every request rather than captured once.
         ' Replacing GetSettings.Authentication is enough to change the token the client sends.
         ' With no authentication stored, the delegate returns Nothing.
@@ -276,7 +274,7 @@ Public Class OneDriveAppFileSystem
 
         If operation Is Nothing Then Return Nothing
 
-        EnterMethod2(5, $"Operation: {operation.OperationType}")
+        EnterMethod2(DebugMode.Custom5, $"Operation: {operation.OperationType}")
 
         Dim swElapsed As Stopwatch = Stopwatch.StartNew
 
@@ -296,7 +294,7 @@ Public Class OneDriveAppFileSystem
             operation.Callback?.FileSystemOperationCompleted(operation, Me)
             AppendException2(ex)
 
-            ExitMethod2(5, "")
+            ExitMethod2(DebugMode.Custom5, "")
             IsBusy = False
             Return operation
         Catch ex As Exception
@@ -305,7 +303,7 @@ Public Class OneDriveAppFileSystem
             operation.Result = FileSystemOperation.ResultEnum.Errored
             operation.Callback?.FileSystemOperationCompleted(operation, Me)
             AppendException2(ex)
-            ExitMethod2(5, "")
+            ExitMethod2(DebugMode.Custom5, "")
             IsBusy = False
             Return operation
         End Try
@@ -325,8 +323,8 @@ Public Class OneDriveAppFileSystem
         sourcePath = sourcePath.Replace("\", "/")
         destPath = destPath.Replace("\", "/")
 
-        Append2(5, $"Source: {sourcePath}")
-        Append2(5, $"Dest: {destPath}")
+        Append2(DebugMode.Custom5, $"Source: {sourcePath}")
+        Append2(DebugMode.Custom5, $"Dest: {destPath}")
 
         ' There is always at least one attempt, even when the setting is 0 or negative.
         Dim maxAttempts As Integer = Math.Max(Settings.OperationAttemptCount, 1)
@@ -635,7 +633,7 @@ Public Class OneDriveAppFileSystem
 
         PostOperation(operation)
 
-        ExitMethod2(5, $"{operation.OperationType} {operation.Source?.Name} Elapsed: {swElapsed.Elapsed.TotalMilliseconds}ms")
+        ExitMethod2(DebugMode.Custom5, $"{operation.OperationType} {operation.Source?.Name} Elapsed: {swElapsed.Elapsed.TotalMilliseconds}ms")
         IsBusy = False
         Return operation
     End Function
@@ -765,7 +763,7 @@ Public Class OneDriveAppFileSystem
     Public Async Function UploadFileAsync(ByVal operation As FileSystemOperation) As Task
         Dim readProgress As ReadWriteProgressStream = Nothing
 
-        EnterMethod2(5, "")
+        EnterMethod2(DebugMode.Custom5, "")
         Dim readProgressUpdater As ReadWriteProgressStream.ReadProgressEventHandler = Sub(sender As Object, e As ProgressChangedEventArgs)
                                                                                           operation.Progress.CurrentActionProgress = e.ProgressPercentage
                                                                                       End Sub
@@ -788,15 +786,11 @@ Public Class OneDriveAppFileSystem
                 uploadStream = New IO.FileStream(operation.Source.Path, FileMode.Open, FileAccess.Read, FileShare.None)
             End If
 
-            Dim fileuploadlength As ULong = uploadStream.Length
-
             Using inputStream = New ReadWriteProgressStream(uploadStream)
                 readProgress = inputStream
                 If operation.Progress Is Nothing = False Then
                     AddHandler readProgress.ReadProgress, readProgressUpdater
                 End If
-
-                Dim itemLength As ULong = inputStream.Length
 
                 Dim requestBody As Drives.Item.Items.Item.CreateUploadSession.CreateUploadSessionPostRequestBody = New Drives.Item.Items.Item.CreateUploadSession.CreateUploadSessionPostRequestBody
                 requestBody.Item = New Models.DriveItemUploadableProperties
@@ -818,8 +812,6 @@ Public Class OneDriveAppFileSystem
                 ' folder.
                 Dim uploadSession = Await _client.Drives(_drive.Id).Items(_appRootFolder.Id).ItemWithPath(destPath & "/" & operation.Destination.Name).
                         CreateUploadSession.PostAsync(requestBody, requestConfiguration:=requestUploadConf)
-
-                Dim uploadAddress = uploadSession.UploadUrl
 
                 Dim uploader = New LargeFileUploadTask(Of DriveItem)(
                         uploadSession,
@@ -876,7 +868,7 @@ Public Class OneDriveAppFileSystem
                 readProgress.Dispose()
             End If
 
-            ExitMethod2(5, $"{operation.Result}")
+            ExitMethod2(DebugMode.Custom5, $"{operation.Result}")
         End Try
     End Function
 
@@ -911,8 +903,6 @@ Public Class OneDriveAppFileSystem
 
     Private Async Function CreateTokenCacheAsync(ByVal cache As ITokenCache) As Task
         Try
-            Dim accountName = GetSettings.AccountName
-
             ' Ask the helper to create the MSAL.Net cache.
             ' Everything else is I/O, and MsalCacheHelper manages this.
             Dim storageProperties = New StorageCreationPropertiesBuilder(CacheFilename, CacheDirectory).
