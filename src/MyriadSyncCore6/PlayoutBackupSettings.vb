@@ -584,9 +584,6 @@ Public Class PlayoutBackupSettings
         Catch ex As Exception
             ___BRDebug.ReportError(String.Format(Global.GaldeLio.My.Resources.GeneralResources.CreatingTheFileLocationValueErrorText, localFilesDirectory), ex, silentMode)
             ___BRDebug.ExitMethod()
-            ' Results used here: Loaded when the file was read, or the default file was written.
-            ' ReadFailed when the file could not be read or was rejected. NotCreated when the
-            ' directory or the first file could not be created.
             Return SharedSettings.LoadSettingsResultEnum.NotCreated
         End Try
 
